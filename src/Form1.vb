@@ -224,7 +224,7 @@ Public Class Form1
         Dim entryPoint As formosPildymas = AddressOf Me.formosPildymas1
         ' The worker only marshals the fill onto the UI thread, since controls may be touched only
         ' there. This lets Load return and show "Wait" first.
-        Me.Invoke(entryPoint)
+        Me.BeginInvoke(entryPoint)
     End Sub
     Public Sub formosPildymas1()
         ComboBox1.Items.Clear()
@@ -811,7 +811,7 @@ Public Class Form1
             text = text + " " + receiveBuffer2(i).ToString
         Next
         Invoke(setTxt, text)
-        If receiveBuffer2(0) = baitas1 And receiveBuffer2(1) = baitas2 And receiveBuffer2(2) = baitas3 And receiveBuffer2(3) = baitas4 Then
+        If receiveBuffer2(0) = baitas(0) And receiveBuffer2(1) = baitas(1) And receiveBuffer2(2) = baitas(2) And receiveBuffer2(3) = baitas(3) Then
             Invoke(setTxt, "Write OK")
         Else : Invoke(setTxt, "Write error")
 
