@@ -223,7 +223,8 @@ Public Class Form1
     Public Sub initialisation()
         Dim entryPoint As formosPildymas = AddressOf Me.formosPildymas1
         ' The worker only marshals the fill onto the UI thread, since controls may be touched only
-        ' there. This lets Load return and show "Wait" first.
+        ' there. This lets Load return and show "Wait" first. BeginInvoke always posts it; Mono's Invoke
+        ' would run it on this thread while Load still runs, and Timer1 would never tick.
         Me.BeginInvoke(entryPoint)
     End Sub
     Public Sub formosPildymas1()
