@@ -127,6 +127,9 @@ Public Class Form1
             End If
 
 
+            ' The readback has reattached it already. Attached twice, it would run connectDevice twice
+            ' on the next selection, and the second call would close the device the first opened.
+            RemoveHandler ListBox1.SelectedIndexChanged, AddressOf ListBox1_SelectedIndexChanged
             AddHandler ListBox1.SelectedIndexChanged, AddressOf ListBox1_SelectedIndexChanged
             Exit Sub
         End If
@@ -368,8 +371,8 @@ Public Class Form1
 
 
         lpr_set_txt = CStr(ComboBox2.SelectedItem)
-        ' A selection in ComboBox2 is required here, or Integer.Parse fails.
-        lpr_set = Integer.Parse(lpr_set_txt) - 1
+        ' With no selection in ComboBox2, Val gives 0 as in formosNuskaitymas1, and no LPR matches.
+        lpr_set = Val(lpr_set_txt) - 1
 
         If (lpr = lpr_set) Then
             Me.ComboBox2.BackColor = Color.White
@@ -516,6 +519,8 @@ Public Class Form1
         ' Copying the index to the partner box raises that box's SelectedIndexChanged too, so one
         ' pick can trigger more than one readback.
         ComboBox2.SelectedIndex = ComboBox1.SelectedIndex
+        ' While the programming thread owns the bridge, its own readback compares the pick.
+        If Not (thread Is Nothing) AndAlso thread.IsAlive Then Exit Sub
         SendReceiveData2()
 
     End Sub
@@ -525,6 +530,7 @@ Public Class Form1
             Exit Sub
         End If
         ComboBox1.SelectedIndex = ComboBox2.SelectedIndex
+        If Not (thread Is Nothing) AndAlso thread.IsAlive Then Exit Sub
         SendReceiveData2()
     End Sub
 
@@ -584,6 +590,8 @@ Public Class Form1
         Dim entryPoint1 As formosAtnaujinimas = AddressOf Me.formosAtnaujinimas1
         Dim getVAlue As formosNuskaitymas = AddressOf Me.formosNuskaitymas1
         Dim receiveBuffer2(0) As Byte
+        ' A four-byte reply may come in parts; each part is copied in after the bytes already read.
+        Dim receivePart(3) As Byte
         Dim baitas(3) As Byte
         ' calculateBytes needs the selection, which is read on the UI thread first.
         Me.Invoke(getVAlue)
@@ -630,7 +638,8 @@ Public Class Form1
         numBytesToRead = 4
         bytesRead2 = 0
         Do
-            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receiveBuffer2, numBytesToRead, bytesRead)
+            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receivePart, numBytesToRead - bytesRead2, bytesRead)
+            Array.Copy(receivePart, 0, receiveBuffer2, bytesRead2, bytesRead)
             bytesRead2 = bytesRead2 + bytesRead
             System.Threading.Thread.Sleep(50)
             If sw.ElapsedMilliseconds > 1000 Then Exit Sub
@@ -683,7 +692,8 @@ Public Class Form1
         numBytesToRead = 4
         bytesRead2 = 0
         Do
-            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receiveBuffer2, numBytesToRead, bytesRead)
+            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receivePart, numBytesToRead - bytesRead2, bytesRead)
+            Array.Copy(receivePart, 0, receiveBuffer2, bytesRead2, bytesRead)
             bytesRead2 = bytesRead2 + bytesRead
             System.Threading.Thread.Sleep(50)
             If sw.ElapsedMilliseconds > 1000 Then Exit Sub
@@ -740,7 +750,8 @@ Public Class Form1
         numBytesToRead = 4
         bytesRead2 = 0
         Do
-            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receiveBuffer2, numBytesToRead, bytesRead)
+            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receivePart, numBytesToRead - bytesRead2, bytesRead)
+            Array.Copy(receivePart, 0, receiveBuffer2, bytesRead2, bytesRead)
             bytesRead2 = bytesRead2 + bytesRead
             System.Threading.Thread.Sleep(50)
             If sw.ElapsedMilliseconds > 1000 Then Exit Sub
@@ -800,7 +811,8 @@ Public Class Form1
         numBytesToRead = 4
         bytesRead2 = 0
         Do
-            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receiveBuffer2, numBytesToRead, bytesRead)
+            locRs = SLABHIDTOUART.HidUart_Read(HID_UART_HANDLE, receivePart, numBytesToRead - bytesRead2, bytesRead)
+            Array.Copy(receivePart, 0, receiveBuffer2, bytesRead2, bytesRead)
             bytesRead2 = bytesRead2 + bytesRead
             System.Threading.Thread.Sleep(50)
             If sw.ElapsedMilliseconds > 1000 Then Exit Sub

@@ -112,13 +112,18 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub APickSelectsItsPartnerAndTurnsWhiteOnlyWhereTheDeviceHoldsIt()
-        Start(Bridge & "ENC-0001;FF 87 50 50")
+        Start(Bridge & "ENC-0001;FF 87 50 50", Bridge & "ENC-0004;7E 87 50 50")
         Devices.SelectedIndex = 0
         Pick(1, "512")
         Assert.Equal({"512 LightGray", "2048 LightGray", "90° White"}, Boxes())
         Pick(3, "180°")
         Pick(2, "1024")
         Assert.Equal({"256 White", "1024 White", "180° LightGray"}, Boxes())
+        ' LPR 1023 is not listed, so LPR stays unselected when the phase is picked.
+        Devices.SelectedIndex = 1
+        Devices.SelectedIndex = 1
+        Pick(3, "180°")
+        Assert.Equal({" LightGray", " LightGray", "180° LightGray"}, Boxes())
     End Sub
 
     <Fact>
@@ -135,6 +140,32 @@ Public Class Form1Tests
         Dim sent = form.calculateBytes(2048, False)
         Assert.Contains("<-- " & String.Join(" ", sent), statuses)
         Assert.Equal({"512 White", "2048 White", "180° White"}, Boxes())
+        ' A pick while the write runs leaves the bridge to the write and is compared by its readback.
+        Dim mark = statuses.Count
+        AddHandler Find(Of TextBox)("TextBox2").TextChanged, Sub(s, e) If CType(s, TextBox).Text = "-->71" Then Pick(1, "1024")
+        button.PerformClick()
+        Pump(Function() statuses.LastIndexOf("Read OK") > statuses.LastIndexOf("Write OK") AndAlso statuses.LastIndexOf("Write OK") > mark)
+        Assert.Equal({"1024 LightGray", "4096 LightGray", "180° White"}, Boxes())
+    End Sub
+
+    <Fact>
+    Public Sub AStepThatHangsIsAbortedAndTheNextSelectionOpens()
+        Dim bridges = {Bridge & "ENC-0005;FF 87 50 50", Bridge & "ENC-0006;FF 87 50 50"}
+        Start(bridges)
+        Devices.SelectedIndex = 0
+        ' Unplugged while &H48 is sent, so no reply comes, and plugged back before Timer1 looks.
+        AddHandler Find(Of TextBox)("TextBox2").TextChanged,
+            Sub(s, e)
+                Dim text = CType(s, TextBox).Text
+                If text.StartsWith("-->") AndAlso text.Contains("<--") Then Plug()
+                If text = "-->72" Then Plug(bridges)
+            End Sub
+        Find(Of Button)("Button3").PerformClick()
+        Pump(Function() statuses.Contains("Failed") AndAlso statuses.Last() = "")
+        Assert.Equal({"", ""}, {Box(1).Text, Box(2).Text})
+        Devices.SelectedIndex = 1
+        Assert.Equal("Read OK", statuses.Last())
+        Assert.Equal(1, Devices.SelectedIndex)
     End Sub
 
     <Fact>
