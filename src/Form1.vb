@@ -381,7 +381,7 @@ Public Class Form1
         ' listed LPR is a multiple of 4, so a matching value gives an exact CPR.
         lpr = (lpr + 1) / 4
         lpr_set_txt = CStr(ComboBox1.SelectedItem)
-        If lpr = (((lpr_set + 1) / 4)) Then
+        If lpr = (lpr_set + 1) / 4 Then
             Me.ComboBox1.BackColor = Color.White
         End If
 
@@ -599,7 +599,7 @@ Public Class Form1
         sw.Restart()
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = &H47
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
 
         Dim text As String
@@ -621,12 +621,12 @@ Public Class Form1
 
         text = "<--" + receiveBuffer2(0).ToString()
         Invoke(setTxt, text)
-        tm2 = sw.ElapsedMilliseconds()
+        tm2 = sw.ElapsedMilliseconds
         sw.Restart()
 
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = baitas(0)
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
         If locRs = 0 Then
             text = "-->" + sendBuffer(0).ToString()
@@ -654,7 +654,7 @@ Public Class Form1
         sw.Restart()
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = &H48
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
         text = "-->" + sendBuffer(0).ToString()
         Invoke(setTxt, text)
@@ -679,11 +679,11 @@ Public Class Form1
 
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = baitas(1)
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
         If locRs = 0 Then
             text = "-->" + sendBuffer(0).ToString()
-        Else : text = ("--> send error:" + locRs.ToString())
+        Else : text = "--> send error:" + locRs.ToString()
         End If
         Invoke(setTxt, text)
 
@@ -707,12 +707,12 @@ Public Class Form1
         Invoke(setTxt, text)
 
 
-        tm3 = (sw.ElapsedMilliseconds)
+        tm3 = sw.ElapsedMilliseconds
         sw.Restart()
 
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = &H49
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
 
         text = text + "-->" + sendBuffer(0).ToString() + vbNewLine
@@ -738,7 +738,7 @@ Public Class Form1
         sw.Restart()
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = baitas(2)
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
         If locRs = 0 Then
             text = "-->" + sendBuffer(0).ToString() + vbNewLine
@@ -763,11 +763,11 @@ Public Class Form1
             text = text + " " + receiveBuffer2(i).ToString
         Next
         Invoke(setTxt, text)
-        tm4 = (sw.ElapsedMilliseconds)
+        tm4 = sw.ElapsedMilliseconds
 
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = &H4A
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
 
         text = text + "-->" + sendBuffer(0).ToString() + vbNewLine
@@ -796,7 +796,7 @@ Public Class Form1
         sw.Restart()
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = baitas(3)
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
         If locRs = 0 Then
             text = "-->" + sendBuffer(0).ToString() + vbNewLine
@@ -859,7 +859,7 @@ Public Class Form1
         sw.Restart()
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = &HC
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
 
         Dim text As String
@@ -917,7 +917,7 @@ Public Class Form1
         Invoke(setTxt, "Send request")
         sendBuffer = New Byte(0) {}
         sendBuffer(0) = &HC
-        numBytesToWrite = CType(sendBuffer.Length, UInt32)
+        numBytesToWrite = sendBuffer.Length
         locRs = SLABHIDTOUART.HidUart_Write(HID_UART_HANDLE, sendBuffer, numBytesToWrite, bytesWritten)
 
         Dim text As String
