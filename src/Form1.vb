@@ -162,7 +162,7 @@ Public Class Form1
     End Sub
 
     Public Sub readConnectedDevice()
-        Dim ConnectionIsOpened As Boolean, locRs As Integer
+        Dim locRs As Integer
         Dim buffer As New System.Text.StringBuilder(256)
         Dim usbnumber As Integer
 
@@ -342,7 +342,6 @@ Public Class Form1
         AddHandler ComboBox1.SelectedIndexChanged, AddressOf ComboBox1_SelectedIndexChanged
         AddHandler ComboBox2.SelectedIndexChanged, AddressOf ComboBox2_SelectedIndexChanged
         AddHandler ComboBox3.SelectedIndexChanged, AddressOf ComboBox3_SelectedIndexChanged
-        Return
     End Sub
 
     Public Sub formosAtnaujinimas2(ByVal receiveBuffer As Byte())
@@ -350,8 +349,6 @@ Public Class Form1
         Dim bt1, bt2, bt3, bt4 As Integer
         Dim lpr_set_txt As String
         Dim lpr_set As Integer
-        Dim i As Integer
-        Dim stat As String
         Dim err As Boolean
         bt1 = receiveBuffer(0) And &H7F
         bt2 = receiveBuffer(1) And &H7F
@@ -402,7 +399,6 @@ Public Class Form1
         AddHandler ComboBox1.SelectedIndexChanged, AddressOf ComboBox1_SelectedIndexChanged
         AddHandler ComboBox2.SelectedIndexChanged, AddressOf ComboBox2_SelectedIndexChanged
         AddHandler ComboBox3.SelectedIndexChanged, AddressOf ComboBox3_SelectedIndexChanged
-        Return
     End Sub
 
 
@@ -587,7 +583,6 @@ Public Class Form1
         Dim sendBuffer(0) As Byte
         Dim setTxt As New SetTextCallback(AddressOf tekstas)
 
-        Dim entryPoint1 As formosAtnaujinimas = AddressOf Me.formosAtnaujinimas1
         Dim getVAlue As formosNuskaitymas = AddressOf Me.formosNuskaitymas1
         Dim receiveBuffer2(0) As Byte
         ' A four-byte reply may come in parts; each part is copied in after the bytes already read.
@@ -877,15 +872,6 @@ Public Class Form1
             If Not (Application.OpenForms.OfType(Of Form1).Any) Then Exit Sub
         Loop While bytesRead < 4
 
-        Dim bt1, bt2, bt3, bt4, lpr As Integer
-        bt1 = receiveBuffer2(0) And &H7F
-        bt2 = receiveBuffer2(1) And &H7F
-        bt2 = bt2 << 7
-        bt3 = (receiveBuffer2(2) And &HF)
-        bt3 = bt3 << 14
-        lpr = bt1 + bt2 + bt3
-        bt4 = receiveBuffer2(3)
-
         Invoke(setTxt, "Read OK")
         sw.Restart()
         sw.Stop()
@@ -935,15 +921,6 @@ Public Class Form1
             If sw.ElapsedMilliseconds > 1000 Then Exit Sub
             If Not (Application.OpenForms.OfType(Of Form1).Any) Then Exit Sub
         Loop While bytesRead < 4
-
-        Dim bt1, bt2, bt3, bt4, lpr As Integer
-        bt1 = receiveBuffer2(0) And &H7F
-        bt2 = receiveBuffer2(1) And &H7F
-        bt2 = bt2 << 7
-        bt3 = (receiveBuffer2(2) And &HF)
-        bt3 = bt3 << 14
-        lpr = bt1 + bt2 + bt3
-        bt4 = receiveBuffer2(3)
 
         Invoke(setTxt, "Read OK")
         sw.Restart()
