@@ -267,8 +267,8 @@ Public Class Form1
         If ComboBox2.SelectedItem Is Nothing Then
             lpr = 0
         Else
-            Dim bstrLPR = CStr(ComboBox2.SelectedItem)
-            lpr = Integer.Parse(bstrLPR)
+            Dim lprText = CStr(ComboBox2.SelectedItem)
+            lpr = Integer.Parse(lprText)
         End If
 
         If ComboBox3.SelectedItem Is Nothing Then
@@ -306,8 +306,8 @@ Public Class Form1
         RemoveHandler ComboBox2.SelectedIndexChanged, AddressOf ComboBox2_SelectedIndexChanged
         RemoveHandler ComboBox3.SelectedIndexChanged, AddressOf ComboBox3_SelectedIndexChanged
         Dim i As Integer
-        Dim stat As String
-        Dim stat2 As String
+        Dim listedLpr As String
+        Dim readLpr As String
         ' Grey marks a setting the device has not confirmed. A box turns white only when the value
         ' read back matches it.
         Me.ComboBox1.BackColor = Color.LightGray
@@ -317,11 +317,11 @@ Public Class Form1
         For i = 0 To ComboBox2.Items.Count - 1
 
 
-            stat = ComboBox2.Items.Item(i).ToString()
+            listedLpr = ComboBox2.Items.Item(i).ToString()
             ' The device reports LPR minus one. If no entry matches, both boxes keep their old
             ' selection and stay grey.
-            stat2 = (lpr + 1).ToString()
-            If stat = stat2 Then
+            readLpr = (lpr + 1).ToString()
+            If listedLpr = readLpr Then
                 Me.ComboBox1.SelectedIndex = i
                 Me.ComboBox2.SelectedIndex = i
                 Me.ComboBox1.BackColor = Color.White
@@ -349,7 +349,7 @@ Public Class Form1
         Dim bt1, bt2, bt3, bt4 As Integer
         Dim lpr_set_txt As String
         Dim lpr_set As Integer
-        Dim err As Boolean
+        Dim matches As Boolean
         bt1 = receiveBuffer(0) And &H7F
         bt2 = receiveBuffer(1) And &H7F
         bt2 = bt2 << 7
@@ -384,14 +384,14 @@ Public Class Form1
 
 
         If Not (bt4 And &H10) = 0 Then
-            err = ComboBox3.SelectedIndex = 0
-            If err Then
+            matches = ComboBox3.SelectedIndex = 0
+            If matches Then
                 Me.ComboBox3.BackColor = Color.White
             End If
         End If
         If (bt4 And &H10) = 0 Then
-            err = ComboBox3.SelectedIndex = 1
-            If err Then
+            matches = ComboBox3.SelectedIndex = 1
+            If matches Then
                 Me.ComboBox3.BackColor = Color.White
             End If
         End If
@@ -583,13 +583,13 @@ Public Class Form1
         Dim sendBuffer(0) As Byte
         Dim setTxt As New SetTextCallback(AddressOf tekstas)
 
-        Dim getVAlue As formosNuskaitymas = AddressOf Me.formosNuskaitymas1
+        Dim getValue As formosNuskaitymas = AddressOf Me.formosNuskaitymas1
         Dim receiveBuffer2(0) As Byte
         ' A four-byte reply may come in parts; each part is copied in after the bytes already read.
         Dim receivePart(3) As Byte
         Dim baitas(3) As Byte
         ' calculateBytes needs the selection, which is read on the UI thread first.
-        Me.Invoke(getVAlue)
+        Me.Invoke(getValue)
         baitas = calculateBytes(lpr, zphase)
         sw.Restart()
         sendBuffer = New Byte(0) {}
