@@ -3,11 +3,6 @@ Public Class Form1
     Dim CP2110_VID() As UInt16 = New UInt16(0) {}
     Dim CP2110_PID() As UInt16 = New UInt16(0) {}
 
-    Dim baitas1 As Byte
-    Dim baitas2 As Byte
-    Dim baitas3 As Byte
-    Dim baitas4 As Byte
-
     Dim gautibaitaiSk As Byte
     Dim gautibaitai(9) As Byte
 
